@@ -1,0 +1,308 @@
+Imports System.Data.Entity
+Imports System.Security.Cryptography
+Imports System.Security.Permissions
+Imports System.ServiceModel
+Partial Public Class Activation : Inherits FenvaRelBaseRespository : Implements IActivation
+    Dim mrp As MainRepository = New MainRepository
+    <PrincipalPermission(SecurityAction.Demand, Role:="Super")>
+    Public Function DeleteSerial(serialid As String) As Boolean Implements IActivation.DeleteSerial
+        Dim userdetails = ServiceSecurityContext.Current.PrimaryIdentity
+        Dim userrole = mrp.GetUserRoles(userdetails.Name)
+        If userrole.Contains("Super") Then
+            Dim deletedSerial = (From msms In MainFenvaRel.Serial Where msms.Id = serialid And msms.Active = True Select msms).FirstOrDefault
+            If deletedSerial IsNot Nothing Then
+                deletedSerial.Active = False
+                MainFenvaRel.SaveChanges()
+                Return True
+            Else
+                Return False
+            End If
+        Else
+            Return False
+        End If
+    End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="Super")>
+    Public Function deleteserialactivation(graphid As String) As Boolean Implements IActivation.deleteserialactivation
+        Dim userdetails = ServiceSecurityContext.Current.PrimaryIdentity
+        Dim userrole = mrp.GetUserRoles(userdetails.Name)
+        If userrole.Contains("Super") Then
+            Dim deletedSerial = (From gt In MainFenvaRel.UsedGraph Where gt.Id = graphid And gt.Active = True Select gt).FirstOrDefault
+            If deletedSerial IsNot Nothing Then
+                deletedSerial.Active = False
+                MainFenvaRel.SaveChanges()
+                Return True
+            Else
+                Return False
+            End If
+        Else
+            Return False
+        End If
+    End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="Super")>
+    Public Function deleteserialsecondaryactivation(graphid As String) As Boolean Implements IActivation.deleteserialsecondaryactivation
+        Dim userdetails = ServiceSecurityContext.Current.PrimaryIdentity
+        Dim userrole = mrp.GetUserRoles(userdetails.Name)
+        If userrole.Contains("Super") Then
+            Dim deletedSerial = (From gt In MainFenvaRel.UsedGraph Where gt.Id = graphid And gt.Active = True Select gt).FirstOrDefault
+            If deletedSerial IsNot Nothing Then
+                deletedSerial.SecActivatorGraph = ""
+                deletedSerial.SecPhoneNumber = ""
+                deletedSerial.SecSuppliedBuddyNumber = ""
+                deletedSerial.SecComputerName = ""
+                deletedSerial.SecExaminationName = ""
+                MainFenvaRel.SaveChanges()
+                Return True
+            Else
+                Return False
+            End If
+        Else
+            Return False
+        End If
+    End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="Super")>
+    Public Function GetSerialDetail(serialnumber As String) As RalteVia.SerialData Implements IActivation.GetSerialDetail
+        Dim userdetails = ServiceSecurityContext.Current.PrimaryIdentity
+        Dim userrole = mrp.GetUserRoles(userdetails.Name)
+        If userrole.Contains("Super") Then
+            Dim serialToReturn = (From ssn In MainFenvaRel.Serial Where ssn.SerialText = serialnumber Select ssn).FirstOrDefault
+            If serialToReturn IsNot Nothing Then
+                Dim SerialToReturnInfo As SerialData = New SerialData
+                SerialToReturnInfo.BatchNumber = serialToReturn.Batch
+                SerialToReturnInfo.DateLoaded = serialToReturn.DateAdded
+                SerialToReturnInfo.id = serialToReturn.Id
+                SerialToReturnInfo.LicenseType = serialToReturn.LicenseType
+                SerialToReturnInfo.Serial = serialToReturn.SerialText
+                Return SerialToReturnInfo
+            End If
+            Return Nothing
+        Else
+            Return Nothing
+        End If
+    End Function
+    Public Function GetSeriaById(serialid As String) As Serial
+        Dim serialToreturn = (From snsnns In MainFenvaRel.Serial Where snsnns.Active = True And snsnns.Id = serialid Select snsnns).FirstOrDefault
+        Return serialToreturn
+    End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="Admin")>
+    Public Function GetSerialUsageDetails(serialnumber As String) As SerialUsage Implements IActivation.GetSerialUsageDetails
+        Dim userdetails = ServiceSecurityContext.Current.PrimaryIdentity
+        Dim userrole = mrp.GetUserRoles(userdetails.Name)
+        If userrole.Contains("Admin") Then
+            Dim SerialUsed = (From ssn In MainFenvaRel.UsedGraph Where ssn.Serial.SerialText = serialnumber Select ssn).FirstOrDefault
+            If SerialUsed IsNot Nothing Then
+                Dim serialUsageDetail As SerialUsage = New SerialUsage
+                serialUsageDetail.ActivationType = GetSerialDetail(serialnumber).LicenseType
+                serialUsageDetail.BuddyUserPhoneNumber = SerialUsed.SecPhoneNumber
+                serialUsageDetail.PrimaryActivationDate = SerialUsed.DateofPryActivation
+                serialUsageDetail.PrimaryComputerName = SerialUsed.PryComputerName
+                serialUsageDetail.PrimaryUserPhoneNumber = SerialUsed.PryPhoneNumber
+                serialUsageDetail.pryFingerPrint = SerialUsed.PryActivatorGraph
+                If SerialUsed.IsPryDevice Then
+                    serialUsageDetail.pryDeviceType = "WelvobexDevice"
+                Else
+                    serialUsageDetail.pryDeviceType = "Computer"
+                End If
+                serialUsageDetail.PryActivationMode = SerialUsed.PryActivationMode
+                serialUsageDetail.SecComputerName = SerialUsed.SecComputerName
+                serialUsageDetail.SecctivationDate = SerialUsed.DateofSecondActivation
+
+                If SerialUsed.IsSecDevice = True Then
+                    serialUsageDetail.SecDeviceType = "WelvobexDevice"
+                Else
+                    serialUsageDetail.SecDeviceType = "Computer"
+                End If
+                serialUsageDetail.SecFingerPrint = SerialUsed.SecActivatorGraph
+                serialUsageDetail.SecSuppliedBuddyNumber = SerialUsed.SecSuppliedBuddyNumber
+                serialUsageDetail.SecUserPhoneNumber = SerialUsed.SecPhoneNumber
+                serialUsageDetail.Serial = serialnumber
+                serialUsageDetail.Serialid = SerialUsed.Id
+                Return serialUsageDetail
+            End If
+            Return Nothing
+        Else
+            Return Nothing
+        End If
+    End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="Super")>
+    Public Function LoadSerial(serial As String, batch As String, licenseType As String) As Boolean Implements IActivation.LoadSerial
+        Dim userdetails = ServiceSecurityContext.Current.PrimaryIdentity
+        Dim userrole = mrp.GetUserRoles(userdetails.Name)
+
+        If userrole.Contains("Super") Then
+            Dim newUserStuff = New Serial With {.Active = True, .Addedbyusername = userdetails.Name, .Batch = batch, .DateAdded = Now, .SerialText = Helper.EncryptSerial(serial), .Id = Guid.NewGuid.ToString, .LicenseType = licenseType}
+            MainFenvaRel.Serial.Add(newUserStuff)
+            MainFenvaRel.SaveChanges()
+            Return True
+        Else
+            Return False
+        End If
+    End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="Super")>
+    Public Function GetListofLoadedSerial() As List(Of SerialData) Implements IActivation.GetListofLoadedSerial
+        Dim listofPhysicianLoaded As List(Of SerialData)
+        Dim userdetails = ServiceSecurityContext.Current.PrimaryIdentity
+        Dim userrole = mrp.GetUserRoles(userdetails.Name)
+
+        If userrole.Contains("Super") = True Then
+            Dim LoadedSerial = (From nshshs In MainFenvaRel.Serial Where nshshs.Active = True Select nshshs).ToList
+            If LoadedSerial IsNot Nothing Then
+                listofPhysicianLoaded = New List(Of SerialData)
+                For Each physician In LoadedSerial
+                    Dim newphysiciaan = New SerialData
+                    newphysiciaan.BatchNumber = physician.Batch
+                    newphysiciaan.DateLoaded = physician.DateAdded
+                    newphysiciaan.id = physician.Id
+                    newphysiciaan.LicenseType = physician.LicenseType
+                    newphysiciaan.Serial = Helper.DecryptSerial(physician.SerialText)
+                    listofPhysicianLoaded.Add(newphysiciaan)
+                Next
+                Return listofPhysicianLoaded
+            Else
+                Return Nothing
+            End If
+        Else
+            Return Nothing
+        End If
+    End Function
+    Public Function GetListofUsedSerial() As List(Of SerialUsage) Implements IActivation.GetListofUsedSerial
+        Dim listofPhysicianLoaded As List(Of SerialUsage)
+        Dim LoadedSerialuse = (From ssn In MainFenvaRel.UsedGraph Select ssn).ToList
+        If LoadedSerialuse IsNot Nothing Then
+            listofPhysicianLoaded = New List(Of SerialUsage)
+            For Each SerialUsed In LoadedSerialuse
+                Dim serialUsageDetail As SerialUsage = New SerialUsage()
+                serialUsageDetail.ActivationType = GetSeriaById(SerialUsed.Serial.Id).LicenseType
+                serialUsageDetail.BuddyUserPhoneNumber = SerialUsed.SecPhoneNumber
+                serialUsageDetail.PrimaryActivationDate = SerialUsed.DateofPryActivation
+                serialUsageDetail.PrimaryComputerName = SerialUsed.PryComputerName
+                serialUsageDetail.PrimaryUserPhoneNumber = SerialUsed.PryPhoneNumber
+                serialUsageDetail.pryFingerPrint = SerialUsed.PryActivatorGraph
+                If SerialUsed.IsPryDevice Then
+                    serialUsageDetail.pryDeviceType = "WelvobexDevice"
+                Else
+                    serialUsageDetail.pryDeviceType = "Computer"
+                End If
+                serialUsageDetail.PryActivationMode = SerialUsed.PryActivationMode
+                serialUsageDetail.SecComputerName = SerialUsed.SecComputerName
+                serialUsageDetail.SecctivationDate = SerialUsed.DateofSecondActivation
+                If SerialUsed.IsSecDevice = True Then
+                    serialUsageDetail.SecDeviceType = "WelvobexDevice"
+                Else
+                    serialUsageDetail.SecDeviceType = "Computer"
+                End If
+                serialUsageDetail.SecFingerPrint = SerialUsed.SecActivatorGraph
+                serialUsageDetail.SecSuppliedBuddyNumber = SerialUsed.SecSuppliedBuddyNumber
+                serialUsageDetail.SecUserPhoneNumber = SerialUsed.SecPhoneNumber
+                serialUsageDetail.Serial = Helper.DecryptSerial(GetSeriaById(SerialUsed.Serial.Id).SerialText)
+                serialUsageDetail.Serialid = SerialUsed.Id
+                listofPhysicianLoaded.Add(serialUsageDetail)
+            Next
+            Return listofPhysicianLoaded
+        Else
+            Return New List(Of SerialUsage)
+        End If
+    End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="Super")>
+    Public Function GetLoadedSerialByBatch(BatchNo As String) As List(Of SerialData) Implements IActivation.GetLoadedSerialByBatch
+        Dim listofPhysicianLoaded As List(Of SerialData)
+        Dim userdetails = ServiceSecurityContext.Current.PrimaryIdentity
+        Dim userrole = mrp.GetUserRoles(userdetails.Name)
+
+        If userrole.Contains("Super") = True Then
+            Dim LoadedSerial = (From nshshs In MainFenvaRel.Serial Where nshshs.Active = True And nshshs.Batch = BatchNo Select nshshs).ToList
+            If LoadedSerial IsNot Nothing Then
+                listofPhysicianLoaded = New List(Of SerialData)
+                For Each physician In LoadedSerial
+                    Dim newphysiciaan = New SerialData
+                    newphysiciaan.BatchNumber = physician.Batch
+                    newphysiciaan.DateLoaded = physician.DateAdded
+                    newphysiciaan.id = physician.Id
+                    newphysiciaan.LicenseType = physician.LicenseType
+                    newphysiciaan.Serial = physician.SerialText
+                    listofPhysicianLoaded.Add(newphysiciaan)
+                Next
+                Return listofPhysicianLoaded
+            Else
+                Return Nothing
+            End If
+        Else
+            Return Nothing
+        End If
+    End Function
+    Private Function GetSerialBySerialNumber(serialno As String) As Serial
+        Dim stt = (From nnn In MainFenvaRel.Serial Where nnn.Active = True And nnn.SerialText = serialno Select nnn).FirstOrDefault
+        Return stt
+    End Function
+    Public Function GetHash(s As String) As String
+        Dim ResultProvider As MD5 = New MD5CryptoServiceProvider
+        Dim TextToHash As Byte() = (New System.Text.ASCIIEncoding).GetBytes(s)
+        Dim a = GetHexString(ResultProvider.ComputeHash(TextToHash))
+        Return a
+    End Function
+    Private Shared Function GetHexString(bt() As Byte) As String
+        Dim s As String = String.Empty
+
+        For i As Integer = 0 To bt.Length - 1
+            Dim b As Byte = bt(i)
+            Dim n As Integer = CInt(b)
+            Dim n1 As Integer = n And 15
+            Dim n2 As Integer = n >> 4 And 15
+
+            If n2 > 9 Then
+                s += (ChrW((n2 - 10 + AscW("A"c))).ToString())
+            Else
+                s += n2.ToString()
+            End If
+
+            If n1 > 9 Then
+                s += (ChrW((n1 - 10 + AscW("A"c))).ToString())
+            Else
+                s += n1.ToString()
+            End If
+
+            If (i + 1) <> bt.Length And (i + 1) Mod 2 = 0 Then
+                s += "-"
+            End If
+        Next
+
+        Return s.ToString()
+    End Function
+    Private Sub WriteUnsucessfulActivations(SuppliedSerials As String, IsRemote As Boolean, IPAddress As String, computername As String, graph As String)
+        Dim newfailure As New FailedGraph
+        newfailure.ComputerName = computername
+        newfailure.DateAdded = Now
+        newfailure.Graph = graph
+        newfailure.Id = Guid.NewGuid.ToString
+        newfailure.IPAddress = IPAddress
+        newfailure.IsRemote = IsRemote
+        newfailure.SuppliedSerial = SuppliedSerials
+        MainFenvaRel.FailedGraph.Add(newfailure)
+        MainFenvaRel.SaveChanges()
+    End Sub
+    Public Function GetNumberofLoadedSerialsLoaded() As Integer Implements IActivation.GetNumberofLoadedSerialsLoaded
+        Dim nm = (From nn In MainFenvaRel.Serial Where nn.Active = True Select nn).Count
+        Return nm
+    End Function
+    Public Function GetNumberofSuccesfulActivationsToday() As Integer Implements IActivation.GetNumberofSuccesfulActivationsToday
+        Dim today = Now.Date
+        Dim startofDay = today.Date
+        Dim endofDay = today.AddHours(24)
+        Dim nm = (From nn In MainFenvaRel.UsedGraph Where ((nn.DateofPryActivation >= startofDay And nn.DateofPryActivation < endofDay) Or (CDate(nn.DateofSecondActivation) >= startofDay And CDate(nn.DateofSecondActivation) < endofDay)) Select nn).Count
+        Return nm
+    End Function
+    Public Function GetNumberofSuccessfulActivations() As Integer Implements IActivation.GetNumberofSuccessfulActivations
+        Dim nm = (From nn In MainFenvaRel.UsedGraph Where nn.Active = True Select nn).Count
+        Return nm
+    End Function
+    Public Function GetNumberofUnsuccesfulActivations() As Integer Implements IActivation.GetNumberofUnsuccesfulActivations
+        Dim nm = (From nn In MainFenvaRel.FailedGraph Select nn).Count
+        Return nm
+    End Function
+    Public Function GetNumberofUnsucessfulToday() As Integer Implements IActivation.GetNumberofUnsucessfulToday
+        Dim today = Now.Date
+        Dim startofDay = today.Date
+        Dim endofDay = today.AddHours(24)
+        Dim nm = (From nn In MainFenvaRel.FailedGraph Where nn.DateAdded >= startofDay And nn.DateAdded < endofDay Select nn).Count
+        Return nm
+    End Function
+End Class

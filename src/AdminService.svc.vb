@@ -1,0 +1,241 @@
+Imports System.Security.Permissions
+Imports System.Security.Principal
+Imports System.ServiceModel
+
+Public Class AdminService
+    Inherits FenvaRelBaseRespository
+    Implements IAdminService
+    Dim mrp As New MainRepository
+    <PrincipalPermission(SecurityAction.Demand, Role:="GreatUser")>
+    Public Function AddNewRole(ByVal Role As String) As Boolean Implements IAdminService.AddNewRole
+        Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
+        If mrp.GetUserRoles(principal.Name).Contains("GreatUser") = True Then
+            Dim rolenew As New Role
+            rolenew.Active = True
+            rolenew.Addedby = principal.Name
+            rolenew.DateAdded = Now
+            rolenew.RoleString = Role
+            rolenew.Id = Guid.NewGuid.ToString
+            MainFenvaRel.Role.Add(rolenew)
+            MainFenvaRel.SaveChanges()
+            Return True
+        End If
+        Return False
+    End Function
+
+    Public Function AddNewUser(ByVal UserName As String, ByVal Password As String, ByVal firstname As String, ByVal lastname As String, ByVal emailaddress As String, ByVal sex As String) As String Implements IAdminService.AddNewUser
+        Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
+        If CheckUserNameIsExist(UserName) = False Then
+            Dim newuser As New User
+            newuser.Active = True
+            newuser.Username = UserName
+            newuser.addedby = principal.Name
+            newuser.dateadded = Now
+            newuser.Id = Guid.NewGuid.ToString
+            newuser.password = PasswordHash.CreateHash(Password)
+            MainFenvaRel.User.Add(newuser)
+            MainFenvaRel.SaveChanges()
+
+            'insert userdetails
+            Dim newuserdetail As New UserDetail
+            newuserdetail.Firstname = firstname
+            newuserdetail.Id = Guid.NewGuid.ToString
+            newuserdetail.Lastname = lastname
+            newuserdetail.Sex = sex
+            newuserdetail.userid = newuser.Id
+            MainFenvaRel.UserDetail.Add(newuserdetail)
+            MainFenvaRel.SaveChanges()
+            Return newuser.Id
+        Else
+            Return ""
+        End If
+    End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="NormalUser")>
+    Public Function CheckUsernameAvailability(ByVal UserName As String) As Boolean Implements IAdminService.CheckUsernameAvailability
+        If CheckUserNameIsExist(UserName) = True Then
+            Return True
+        Else
+            Return False
+        End If
+    End Function
+    Private Function CheckUserNameIsExist(ByVal username As String) As Boolean
+        Dim exist = (From bb In MainFenvaRel.User Where bb.Username = username And bb.Active = True).FirstOrDefault
+        If exist Is Nothing = False Then
+            Return True
+        Else
+            Return False
+        End If
+    End Function
+    Private Function AddUserToRole(ByVal RoleID As String, ByVal UserID As String)
+        Dim userRole As New UserRole
+        userRole.Roleid = RoleID
+        userRole.Userid = UserID
+        userRole.Id = Guid.NewGuid.ToString
+        MainFenvaRel.UserRole.Add(userRole)
+        MainFenvaRel.SaveChanges()
+        Return userRole.Id
+    End Function
+    Private Function GetRoleByName(ByVal Role As String) As Role
+        Dim exist = (From bg In MainFenvaRel.Role Where bg.RoleString = Role).FirstOrDefault
+        Return exist
+    End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="NormalUser")>
+    Public Function ChangePassword(ByVal UserID As String, ByVal NewPassword As String) As Integer Implements IAdminService.ChangePassword
+        Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
+        If mrp.GetUserRoles(principal.Name).Contains("NormalUser") = True Then
+            Dim user = (From byb In MainFenvaRel.User Where byb.Active = True And byb.Id = UserID).FirstOrDefault
+            If mrp.GetUserDetails(principal.Name).Id = UserID Then
+                user.password = PasswordHash.CreateHash(NewPassword)
+                MainFenvaRel.SaveChanges()
+            End If
+
+        End If
+    End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="Super")>
+    Public Function DeleteUserByUserID(ByVal UserID As String) As Boolean Implements IAdminService.DeleteUserByUserID
+        Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
+        If mrp.GetUserRoles(principal.Name).Contains("Super") = True Then
+            Dim user = (From nns In MainFenvaRel.User Where nns.Active = True And nns.Id = UserID).FirstOrDefault
+            user.Active = False
+            MainFenvaRel.SaveChanges()
+            Return True
+        End If
+        Return False
+    End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="GreatUser")>
+    Public Function GetAllActiveUsers() As List(Of UserData) Implements IAdminService.GetAllActiveUsers
+        Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
+        If mrp.GetUserRoles(principal.Name).Contains("GreatUser") = True Then
+            Dim alluser = (From vd In MainFenvaRel.User Where vd.Active = True).ToList
+            If alluser Is Nothing = False Then
+                Dim usr As New List(Of UserData)
+                Dim udata As UserData
+                For Each user In alluser
+                    udata = New UserData
+                    udata.Active = user.Active
+                    udata.AddedByUser = user.addedby
+                    udata.DateAdded = user.dateadded
+                    udata.EmailAddress = user.emailaddress
+                    udata.UserID = user.Id
+                    udata.UserName = user.Username
+                    usr.Add(udata)
+                Next
+
+                Return usr
+            End If
+        End If
+        Return Nothing
+    End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="Super")>
+    Public Function GetUserByID(ByVal UserID As String) As UserData Implements IAdminService.GetUserByID
+        Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
+        If mrp.GetUserRoles(principal.Name).Contains("Super") = True Then
+            Dim user = (From uuu In MainFenvaRel.User Where uuu.Active = True And uuu.Id = UserID).FirstOrDefault
+            If user Is Nothing = False Then
+                Dim udata As New UserData
+                udata.Active = user.Active
+                udata.AddedByUser = user.addedby
+                udata.DateAdded = user.dateadded
+                udata.EmailAddress = user.emailaddress
+                udata.UserID = user.Id
+                udata.UserName = user.Username
+                Return udata
+            End If
+
+        End If
+        Return Nothing
+    End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="NormalUser")>
+    Public Function ResetPassword(ByVal emailaddress As String, ByVal username As String) As Boolean Implements IAdminService.ResetPassword
+        Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
+        If mrp.GetUserRoles(principal.Name).Contains("NormalUser") = True Then
+            Dim user = (From yyd In MainFenvaRel.User Where yyd.Username = username And yyd.Active = True And yyd.emailaddress = emailaddress).FirstOrDefault
+            Dim password As String
+            password = Helper.GeneratePassword
+            user.password = PasswordHash.CreateHash(password)
+            MainFenvaRel.SaveChanges()
+            Helper.SendMsg("New Password is " + password, user.emailaddress, Helper.NewPasswordEmailAddress, "NEW PASSWORD")
+            Return True
+        End If
+        Return False
+    End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="Super")>
+    Public Function ViewAllUsersByRoleID(ByVal RoleID As String) As List(Of UserData) Implements IAdminService.ViewAllUsersByRoleID
+        Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
+        If mrp.GetUserRoles(principal.Name).Contains("Super") = True Then
+            Dim users = (From vd In MainFenvaRel.UserRole Where vd.Role.Id = RoleID).Select(Function(vd As UserRole) vd.User).ToList
+            If users Is Nothing = False Then
+                Dim udatatype As New List(Of UserData)
+                Dim udata As UserData
+                For Each user1 In users
+                    udata = New UserData
+                    udata.Active = user1.Active
+                    udata.AddedByUser = user1.addedby
+                    udata.DateAdded = user1.dateadded
+                    udata.EmailAddress = user1.emailaddress
+                    udata.UserID = user1.Id
+                    udata.UserName = user1.Username
+                    udatatype.Add(udata)
+                Next
+                Return udatatype
+            End If
+        End If
+        Return Nothing
+    End Function
+    Public Function AddUserToRole1(ByVal RoleID As String, ByVal UserID As String) As Boolean Implements IAdminService.AddUserToRole
+        Dim userRole As New UserRole
+        userRole.Id = Guid.NewGuid.ToString
+        userRole.Userid = UserID
+        userRole.Roleid = RoleID
+        MainFenvaRel.UserRole.Add(userRole)
+        MainFenvaRel.SaveChanges()
+        Return True
+    End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="NormalUser")>
+    Public Function Confirmlogin() As Boolean Implements IAdminService.Confirmlogin
+        Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
+        If mrp.GetUserRoles(principal.Name).Contains("NormalUser") = True Then
+            Return True
+        Else
+            Return False
+        End If
+    End Function
+
+    Public Function GetUserRoles(ByVal Username As String) As List(Of RoleData) Implements IAdminService.GetUserRoles
+        Dim user = mrp.GetUserDetails(Username)
+        Dim roluzer = (From nnn In MainFenvaRel.UserRole Where nnn.User.Id = user.Id).Select(Function(nnn) nnn.Role).ToList
+        If roluzer Is Nothing = False Then
+            Dim udata As New List(Of RoleData)
+            Dim data As RoleData
+            For Each rolez In roluzer
+                data = New RoleData
+                data.Active = rolez.Active
+                data.AddedByUser = rolez.Addedby
+                data.Role1 = rolez.RoleString
+                data.RoleID = rolez.Id
+                udata.Add(data)
+            Next
+            Return udata
+        End If
+        Return Nothing
+    End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="NormalUser")>
+    Public Function ConfirmloginReturnUserDetails() As UserDetailsData Implements IAdminService.ConfirmloginReturnUserDetails
+        Try
+            Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
+            If mrp.GetUserRoles(principal.Name).Contains("NormalUser") = True Then
+                Return mrp.GetFullUserDetails(principal.Name)
+            Else
+                Return Nothing
+            End If
+        Catch ex As FaultException(Of LoginFault)
+            Dim nfault As New LoginFault
+            nfault.ScMessage = ex.Message
+            Throw New FaultException(Of LoginFault)(nfault)
+        Catch ex As Exception
+            Dim nfault As New LoginFault
+            nfault.ScMessage = ex.ToString
+            Throw New FaultException(Of LoginFault)(nfault)
+        End Try
+    End Function
+End Class

@@ -1,0 +1,111 @@
+Imports System.Security.Cryptography
+Imports System.Text.ASCIIEncoding
+Imports System.Core
+
+''' <summary>
+''' Data queries for sign-in. Each instance reads through its own lazily created context from the
+''' base class.
+''' </summary>
+Public Class MainRepository
+    Inherits FenvaRelBaseRespository
+    ''' <summary>
+    ''' True only for an active user whose stored hash matches the password. A missing or inactive
+    ''' user gives False, the same as a wrong password.
+    ''' </summary>
+    Public Function AuthenticateUser(ByVal UserName As String, ByVal Password As String) As Boolean
+        ' If several active rows share the user name, only the first one returned is checked.
+        Dim result = (From byw As User In MainFenvaRel.User
+                      Where byw.Username = UserName And byw.Active = True
+                      Select byw).FirstOrDefault
+
+        If result IsNot Nothing Then
+            If PasswordHash.ValidatePassword(Password, result.password) Then
+                Return True
+            Else
+                Return False
+            End If
+        Else
+            Return False
+        End If
+    End Function
+    ''' <summary>
+    ''' Returns Nothing when the role is missing or inactive.
+    ''' </summary>
+    Public Function GetRolesById(ByVal Roleid As String) As Role
+        Dim result = (From vg As Role In MainFenvaRel.Role
+                      Where (vg.Active = True) And (vg.Id = Roleid)
+                      Select vg).FirstOrDefault
+
+        Return result
+    End Function
+    ''' <summary>
+    ''' Returns only the four names in RoleEnum. A role whose RoleString is anything else is
+    ''' dropped. A role linked twice appears twice.
+    ''' </summary>
+    Public Function GetUserRoles(ByVal UserName As String) As List(Of String)
+        ' ToList never gives Nothing, so a user with no role links gets an empty list.
+        Dim result = (From vd As UserRole In MainFenvaRel.UserRole
+                      Where vd.User.Username = UserName
+                      Select vd).ToList
+
+        Dim roleslist As New List(Of String)
+
+        If result IsNot Nothing Then
+            For Each role In result
+                Dim rs = GetRolesById(role.Roleid)
+                If rs.RoleString = RoleEnum.Admin Then
+                    roleslist.Add(RoleEnum.Admin)
+                ElseIf rs.RoleString = RoleEnum.GreatUser Then
+                    roleslist.Add(RoleEnum.GreatUser)
+                ElseIf rs.RoleString = RoleEnum.NormalUser Then
+                    roleslist.Add(RoleEnum.NormalUser)
+                ElseIf rs.RoleString = RoleEnum.SuperUser Then
+                    roleslist.Add(RoleEnum.SuperUser)
+                End If
+            Next
+        End If
+
+        Return roleslist
+
+    End Function
+    ''' <summary>
+    ''' Same filter as AuthenticateUser. Returns Nothing for an unknown or inactive user.
+    ''' </summary>
+    Public Function GetUserDetails(ByVal Username As String) As User
+        Dim rt = (From byw As User In MainFenvaRel.User
+                    Where byw.Username = Username And byw.Active = True
+                    Select byw).FirstOrDefault
+
+        If rt IsNot Nothing Then
+            Return rt
+        Else
+            Return Nothing
+        End If
+    End Function
+    ''' <summary>
+    ''' Unlike the queries above, this does not filter on Active.
+    ''' </summary>
+    Public Function GetFullUserDetails(ByVal username As String) As UserDetailsData
+        Dim dy = (From byw In MainFenvaRel.UserDetail
+                Where byw.User.Username = username
+                Select byw).FirstOrDefault
+
+        If dy IsNot Nothing Then
+            Dim rdata As New UserDetailsData
+            With rdata
+                .FirstName = dy.Firstname
+                .LastLoginAttemptDevice = dy.LastDevicesignup
+                .LastLoginAttemptedDate = dy.LastloginDate
+                .LastName = dy.Lastname
+                .Sex = dy.userid
+                ' Taken from the argument, not read back from the database.
+                .UserName = username
+            End With
+
+            Return rdata
+
+        Else
+            Return Nothing
+        End If
+    End Function
+End Class
