@@ -305,4 +305,36 @@ Partial Public Class Activation : Inherits FenvaRelBaseRespository : Implements 
         Dim nm = (From nn In MainFenvaRel.FailedGraph Where nn.DateAdded >= startofDay And nn.DateAdded < endofDay Select nn).Count
         Return nm
     End Function
+    Public Function confirmSerial(serial As String, fingerprint As String, WelvobexBuddyPhoneNo As String, computername As String, Phonenumber As String, examinationname As String, isyatadevice As Boolean, ActivationMode As String) As String Implements IActivation.confirmSerial
+        Dim serialToActivate = GetSerialBySerialNumber(Helper.EncryptSerial(serial))
+        If serialToActivate IsNot Nothing Then
+            Dim activation = (From gt In serialToActivate.UsedGraph Where gt.Active = True Select gt).FirstOrDefault
+            If activation Is Nothing Then
+                activation = New UsedGraph With {.Id = Guid.NewGuid.ToString, .SerialID = serialToActivate.Id, .Active = True, .PryActivatorGraph = fingerprint, .PryPhoneNumber = Phonenumber, .PrySuppliedBuddyNumber = WelvobexBuddyPhoneNo, .PryComputerName = computername, .PryExaminationName = examinationname, .IsPryDevice = isyatadevice, .PryActivationMode = ActivationMode, .DateofPryActivation = Now}
+                MainFenvaRel.UsedGraph.Add(activation)
+                MainFenvaRel.SaveChanges()
+                Return GetHash(fingerprint)
+            ElseIf activation.PryActivatorGraph = fingerprint Or activation.SecActivatorGraph = fingerprint Then
+                Return GetHash(fingerprint)
+            ElseIf activation.SecActivatorGraph = "" Then
+                activation.SecActivatorGraph = fingerprint
+                activation.SecPhoneNumber = Phonenumber
+                activation.SecSuppliedBuddyNumber = WelvobexBuddyPhoneNo
+                activation.SecComputerName = computername
+                activation.SecExaminationName = examinationname
+                activation.IsSecDevice = isyatadevice
+                activation.SecActivationMode = ActivationMode
+                activation.DateofSecondActivation = Now
+                MainFenvaRel.SaveChanges()
+                Return GetHash(fingerprint)
+            End If
+        End If
+        Dim caller = CType(OperationContext.Current.IncomingMessageProperties(Channels.RemoteEndpointMessageProperty.Name), Channels.RemoteEndpointMessageProperty).Address
+        WriteUnsucessfulActivations(serial, Not Net.IPAddress.IsLoopback(Net.IPAddress.Parse(caller)), caller, computername, fingerprint)
+        Return ""
+    End Function
+    Public Function confirmSerialSmS(fingerprint As String, PhoneNo As String) As Boolean Implements IActivation.confirmSerialSmS
+        Dim activated = (From gt In MainFenvaRel.UsedGraph Where gt.Active = True And ((gt.PryActivatorGraph = fingerprint And gt.PryPhoneNumber = PhoneNo) Or (gt.SecActivatorGraph = fingerprint And gt.SecPhoneNumber = PhoneNo)) Select gt).FirstOrDefault
+        Return activated IsNot Nothing
+    End Function
 End Class

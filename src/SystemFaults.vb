@@ -1,0 +1,5 @@
+Imports System.Runtime.Serialization
+
+<DataContract()> _
+Public Class SystemFaults
+End Class
