@@ -7,9 +7,11 @@
 ' to the principal the policy puts under "Principal", makes ServiceSecurityContext.Current carry the
 ' identity, and demands the operation's PrincipalPermission attributes.
 Imports System.Collections.ObjectModel
+Imports Mono.Cecil
 Imports System.IdentityModel.Claims
 Imports System.IdentityModel.Policy
 Imports System.Reflection
+Imports System.Security
 Imports System.Security.Permissions
 Imports System.Security.Principal
 Imports System.ServiceModel
@@ -28,6 +30,7 @@ Public Module Host
 
     Public Function Open() As List(Of ServiceHost)
         Dim hosts As New List(Of ServiceHost)
+        Dim metadata = ModuleDefinition.ReadModule(GetType(AdminService).Module.FullyQualifiedName)
         For Each service In {GetType(AdminService), GetType(Activation)}
             Dim serviceHost As New ServiceHost(service)
             serviceHost.Authorization.ExternalAuthorizationPolicies = New ReadOnlyCollection(Of IAuthorizationPolicy)({New AuthorizationPolicy})
@@ -35,13 +38,31 @@ Public Module Host
                 Dim map = service.GetInterfaceMap(endpoint.Contract.ContractType)
                 For Each operation In endpoint.Contract.Operations
                     Dim method = map.TargetMethods(Array.IndexOf(map.InterfaceMethods, operation.SyncMethod))
-                    operation.Behaviors.Add(New CallerSecurity(serviceHost.Authorization.ExternalAuthorizationPolicies, method))
+                    operation.Behaviors.Add(New CallerSecurity(serviceHost.Authorization.ExternalAuthorizationPolicies, DemandedPermissions(metadata, method)))
                 Next
             Next
             serviceHost.Open()
             hosts.Add(serviceHost)
         Next
         Return hosts
+    End Function
+
+    ''' <summary>
+    ''' Reflection leaves out declarative security, so the method's PrincipalPermission attributes are
+    ''' read from the assembly's metadata.
+    ''' </summary>
+    Private Function DemandedPermissions(metadata As ModuleDefinition, method As MethodInfo) As List(Of IPermission)
+        Dim permissions As New List(Of IPermission)
+        For Each declaration In CType(metadata.LookupToken(method.MetadataToken), MethodDefinition).SecurityDeclarations
+            For Each attribute In declaration.SecurityAttributes.Where(Function(a) a.AttributeType.FullName = GetType(PrincipalPermissionAttribute).FullName)
+                Dim permission As New PrincipalPermissionAttribute(CType(declaration.Action, System.Security.Permissions.SecurityAction))
+                For Each setting In attribute.Properties
+                    GetType(PrincipalPermissionAttribute).GetProperty(setting.Name).SetValue(permission, setting.Argument.Value)
+                Next
+                permissions.Add(permission.CreatePermission())
+            Next
+        Next
+        Return permissions
     End Function
 
     ''' <summary>
@@ -53,12 +74,12 @@ Public Module Host
         Private Shared ReadOnly CurrentField As FieldInfo = GetType(ServiceSecurityContext).GetField("current", BindingFlags.NonPublic Or BindingFlags.Static)
         Private Shared ReadOnly PrimaryIdentityField As FieldInfo = GetType(ServiceSecurityContext).GetField("primary_identity", BindingFlags.NonPublic Or BindingFlags.Instance)
         Private ReadOnly Policies As ReadOnlyCollection(Of IAuthorizationPolicy)
-        Private ReadOnly Method As MethodInfo
+        Private ReadOnly Permissions As List(Of IPermission)
         Private Inner As IOperationInvoker
 
-        Public Sub New(policies As ReadOnlyCollection(Of IAuthorizationPolicy), method As MethodInfo)
+        Public Sub New(policies As ReadOnlyCollection(Of IAuthorizationPolicy), permissions As List(Of IPermission))
             Me.Policies = policies
-            Me.Method = method
+            Me.Permissions = permissions
         End Sub
 
         Public Sub ApplyDispatchBehavior(operationDescription As OperationDescription, dispatchOperation As DispatchOperation) Implements IOperationBehavior.ApplyDispatchBehavior
@@ -72,17 +93,15 @@ Public Module Host
             Dim identity As New GenericIdentity(credentials.Substring(0, credentials.IndexOf(":"c)), "Basic")
             Dim evaluation As New CallEvaluationContext
             evaluation.Properties("Identities") = New List(Of IIdentity) From {identity}
-            For Each policy In Policies
-                policy.Evaluate(evaluation, Nothing)
+            For Each authorizationPolicy In Policies
+                authorizationPolicy.Evaluate(evaluation, Nothing)
             Next
             Dim security As New ServiceSecurityContext(Policies)
             PrimaryIdentityField.SetValue(security, identity)
             SyncLock CallLock
                 CurrentField.SetValue(Nothing, security)
                 Thread.CurrentPrincipal = CType(evaluation.Properties("Principal"), IPrincipal)
-                For Each permission As PrincipalPermissionAttribute In Method.GetCustomAttributes(GetType(PrincipalPermissionAttribute), True)
-                    permission.CreatePermission().Demand()
-                Next
+                Permissions.ForEach(Sub(permission) permission.Demand())
                 Return Inner.Invoke(instance, inputs, outputs)
             End SyncLock
         End Function

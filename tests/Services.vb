@@ -3,7 +3,15 @@
 ''' a user name and password.
 ''' </summary>
 Public Class ServicesFixture : Implements IDisposable
-    Private ReadOnly Hosts As List(Of ServiceHost) = Host.Open()
+    Private Hosts As List(Of ServiceHost)
+
+    Public Sub New()
+        ' Mono's channel listeners leave a transaction scope on the thread that opens them: the hosts
+        ' are opened on a thread of their own, so that the tests' database reads stay outside it.
+        Dim opener As New Threading.Thread(Sub() Hosts = Host.Open())
+        opener.Start()
+        opener.Join()
+    End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Hosts.ForEach(Sub(serviceHost) serviceHost.Close())
@@ -18,6 +26,9 @@ Public Module Services
     Public Const FirstUser As String = "firstadmin"
     Public Const FirstPassword As String = "FirstAdmin2026"
     Public Const Password As String = "Pass-1234"
+    Public Const AdminRole As String = "role-admin"
+    Public Const SuperRole As String = "role-super"
+    Public Const NormalUserRole As String = "role-normaluser"
 
     Public Function AdminClient(Optional user As String = FirstUser, Optional userPassword As String = FirstPassword) As IAdminService
         Return Client(Of IAdminService)("http://localhost:8731/AdminService", user, userPassword)
@@ -47,12 +58,16 @@ Public Module Services
         Return prefix & Guid.NewGuid.ToString("N").Substring(0, 12)
     End Function
 
+    Public Function EmailOf(name As String) As String
+        Return name & "@example.test"
+    End Function
+
     ''' <summary>
     ''' Adds a user with Password through AdminService and links it to the given roles of the schema.
     ''' </summary>
     Public Function NewUser(ParamArray roleIds As String()) As (Id As String, Name As String)
         Dim name = UniqueName("user")
-        Dim id = AdminClient().AddNewUser(name, Password, "Ada", "Lovelace", name & "@example.test", "F")
+        Dim id = AdminClient().AddNewUser(name, Password, "Ada", "Lovelace", EmailOf(name), "F")
         For Each roleId In roleIds
             AdminClient().AddUserToRole(roleId, id)
         Next
