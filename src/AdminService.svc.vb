@@ -31,6 +31,7 @@ Public Class AdminService
             newuser.Username = UserName
             newuser.addedby = principal.Name
             newuser.dateadded = Now
+            newuser.emailaddress = emailaddress
             newuser.Id = Guid.NewGuid.ToString
             newuser.password = PasswordHash.CreateHash(Password)
             MainFenvaRel.User.Add(newuser)

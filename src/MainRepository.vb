@@ -95,9 +95,9 @@ Public Class MainRepository
             With rdata
                 .FirstName = dy.Firstname
                 .LastLoginAttemptDevice = dy.LastDevicesignup
-                .LastLoginAttemptedDate = dy.LastloginDate
+                .LastLoginAttemptedDate = If(dy.LastloginDate, Date.MinValue)
                 .LastName = dy.Lastname
-                .Sex = dy.userid
+                .Sex = dy.Sex
                 ' Taken from the argument, not read back from the database.
                 .UserName = username
             End With
