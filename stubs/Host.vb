@@ -6,8 +6,8 @@
 ' (RalteVia.AuthorizationPolicy) with that identity under "Identities", sets Thread.CurrentPrincipal
 ' to the principal the policy puts under "Principal", makes ServiceSecurityContext.Current carry the
 ' identity, and demands the operation's PrincipalPermission attributes.
-Imports System.Collections.ObjectModel
 Imports Mono.Cecil
+Imports System.Collections.ObjectModel
 Imports System.IdentityModel.Claims
 Imports System.IdentityModel.Policy
 Imports System.Reflection
