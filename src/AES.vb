@@ -13,7 +13,7 @@ Public Class AES
     End Sub
     Public Shared Function Stringtobytearray(ByVal hex As String) As Byte()
         Dim i As Integer = hex.Length
-        Dim NumberChars As Short = CShort(i / 2)
+        Dim NumberChars As Integer = CInt(i / 2)
         Dim NumberChars1 As Byte()
         NumberChars1 = New Byte(NumberChars - 1) {}
         Dim loop1 As Integer

@@ -23,6 +23,7 @@ Public Class AdminService
         Return False
     End Function
 
+    <PrincipalPermission(SecurityAction.Demand, Role:="Super")>
     Public Function AddNewUser(ByVal UserName As String, ByVal Password As String, ByVal firstname As String, ByVal lastname As String, ByVal emailaddress As String, ByVal sex As String) As String Implements IAdminService.AddNewUser
         Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
         If CheckUserNameIsExist(UserName) = False Then
@@ -88,6 +89,7 @@ Public Class AdminService
             If mrp.GetUserDetails(principal.Name).Id = UserID Then
                 user.password = PasswordHash.CreateHash(NewPassword)
                 MainFenvaRel.SaveChanges()
+                Return 1
             End If
 
         End If
@@ -97,6 +99,7 @@ Public Class AdminService
         Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
         If mrp.GetUserRoles(principal.Name).Contains("Super") = True Then
             Dim user = (From nns In MainFenvaRel.User Where nns.Active = True And nns.Id = UserID).FirstOrDefault
+            If user Is Nothing Then Return False
             user.Active = False
             MainFenvaRel.SaveChanges()
             Return True
@@ -151,6 +154,7 @@ Public Class AdminService
         Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
         If mrp.GetUserRoles(principal.Name).Contains("NormalUser") = True Then
             Dim user = (From yyd In MainFenvaRel.User Where yyd.Username = username And yyd.Active = True And yyd.emailaddress = emailaddress).FirstOrDefault
+            If user Is Nothing Then Return False
             Dim password As String
             password = Helper.GeneratePassword
             user.password = PasswordHash.CreateHash(password)
@@ -183,6 +187,7 @@ Public Class AdminService
         End If
         Return Nothing
     End Function
+    <PrincipalPermission(SecurityAction.Demand, Role:="GreatUser")>
     Public Function AddUserToRole1(ByVal RoleID As String, ByVal UserID As String) As Boolean Implements IAdminService.AddUserToRole
         Dim userRole As New UserRole
         userRole.Id = Guid.NewGuid.ToString
@@ -204,6 +209,7 @@ Public Class AdminService
 
     Public Function GetUserRoles(ByVal Username As String) As List(Of RoleData) Implements IAdminService.GetUserRoles
         Dim user = mrp.GetUserDetails(Username)
+        If user Is Nothing Then Return Nothing
         Dim roluzer = (From nnn In MainFenvaRel.UserRole Where nnn.User.Id = user.Id).Select(Function(nnn) nnn.Role).ToList
         If roluzer Is Nothing = False Then
             Dim udata As New List(Of RoleData)

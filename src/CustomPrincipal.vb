@@ -25,7 +25,7 @@ Public Class CustomPrincipal : Implements IPrincipal
 
 
     ''' <summary>
-    ''' Stays Nothing until IsInRole has been called.
+    ''' Stays Nothing until IsInRole has been called for a caller with an identity.
     ''' </summary>
     Public ReadOnly Property Roles() As System.Array
         Get
@@ -38,13 +38,16 @@ Public Class CustomPrincipal : Implements IPrincipal
     ''' check.
     ''' </summary>
     Public Function IsInRole(role As String) As Boolean Implements System.Security.Principal.IPrincipal.IsInRole
+        ' A call with no identity is in no role.
+        If _identity Is Nothing Then Return False
         EnsureRoles()
         Return _roles.Contains(role)
     End Function
 
     Protected Overridable Sub EnsureRoles()
-        Dim mr As New MainRepository
+        Using mr As New MainRepository
 
-        _roles = mr.GetUserRoles(_identity.Name).ToArray
+            _roles = mr.GetUserRoles(_identity.Name).ToArray
+        End Using
     End Sub
 End Class

@@ -25,6 +25,7 @@ Public Class FenvaRelBaseRespository
         ' disposedValue makes a second Dispose call do nothing.
         If Not Me.disposedValue Then
             If disposing Then
+                If _MainFenvaRel IsNot Nothing Then _MainFenvaRel.Dispose()
             End If
         End If
         Me.disposedValue = True

@@ -39,13 +39,13 @@ Public Class MainRepository
         Return result
     End Function
     ''' <summary>
-    ''' Returns only the four names in RoleEnum. A role whose RoleString is anything else is
-    ''' dropped. A role linked twice appears twice.
+    ''' Returns only the four names in RoleEnum, for an active user. A role that is inactive, or
+    ''' whose RoleString is anything else, is dropped. A role linked twice appears twice.
     ''' </summary>
     Public Function GetUserRoles(ByVal UserName As String) As List(Of String)
         ' ToList never gives Nothing, so a user with no role links gets an empty list.
         Dim result = (From vd As UserRole In MainFenvaRel.UserRole
-                      Where vd.User.Username = UserName
+                      Where vd.User.Username = UserName And vd.User.Active = True
                       Select vd).ToList
 
         Dim roleslist As New List(Of String)
@@ -53,6 +53,7 @@ Public Class MainRepository
         If result IsNot Nothing Then
             For Each role In result
                 Dim rs = GetRolesById(role.Roleid)
+                If rs Is Nothing Then Continue For
                 If rs.RoleString = RoleEnum.Admin Then
                     roleslist.Add(RoleEnum.Admin)
                 ElseIf rs.RoleString = RoleEnum.GreatUser Then
@@ -83,11 +84,11 @@ Public Class MainRepository
         End If
     End Function
     ''' <summary>
-    ''' Unlike the queries above, this does not filter on Active.
+    ''' Same filter as GetUserDetails. Returns Nothing for an unknown or inactive user.
     ''' </summary>
     Public Function GetFullUserDetails(ByVal username As String) As UserDetailsData
         Dim dy = (From byw In MainFenvaRel.UserDetail
-                Where byw.User.Username = username
+                Where byw.User.Username = username And byw.User.Active = True
                 Select byw).FirstOrDefault
 
         If dy IsNot Nothing Then

@@ -29,6 +29,8 @@ Public Class ActivationTests
         Dim stored = ActivationClient().GetLoadedSerialByBatch(batch)
         Assert.Equal(serials.Select(AddressOf Helper.EncryptSerial).OrderBy(Function(s) s), stored.Select(Function(s) s.Serial).OrderBy(Function(s) s))
         Assert.DoesNotContain(stored, Function(s) serials.Contains(s.Serial))
+        Dim longText = New String("x"c, 40000)
+        Assert.Equal(longText, Helper.DecryptSerial(Helper.EncryptSerial(longText)))
     End Sub
 
     <Fact>

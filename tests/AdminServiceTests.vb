@@ -19,6 +19,9 @@ Public Class AdminServiceTests
         Assert.Empty(AdminClient(name, Password).GetUserRoles(name))
         Assert.Equal(EmailOf(name), AdminClient().GetUserByID(id).EmailAddress)
         Assert.Equal("", AdminClient().AddNewUser(name, "other", "", "", "", ""))
+        Dim other = UniqueName("user")
+        Assert.ThrowsAny(Of FaultException)(Function() AdminClient(NewUser(NormalUserRole).Name, Password).AddNewUser(other, Password, "", "", "", ""))
+        Assert.True(AdminClient().CheckUsernameAvailability(name) And Not AdminClient().CheckUsernameAvailability(other))
     End Sub
 
     <Fact>
@@ -26,7 +29,13 @@ Public Class AdminServiceTests
         Dim role = UniqueName("role")
         Assert.True(AdminClient().AddNewRole(role))
         Using entities As New FenvaRelGraphEntities
-            Assert.True(entities.Role.Single(Function(r) r.RoleString = role).Active)
+            Dim stored = entities.Role.Single(Function(r) r.RoleString = role)
+            Assert.True(stored.Active)
+            ' A user linked to a role that is later made inactive keeps the other roles.
+            Dim user = NewUser(NormalUserRole, stored.Id)
+            stored.Active = False
+            entities.SaveChanges()
+            Assert.True(AdminClient(user.Name, Password).Confirmlogin())
         End Using
     End Sub
 
@@ -35,6 +44,8 @@ Public Class AdminServiceTests
         Dim user = NewUser()
         Assert.True(AdminClient().AddUserToRole(NormalUserRole, user.Id))
         Assert.True(AdminClient(user.Name, Password).Confirmlogin())
+        Assert.ThrowsAny(Of FaultException)(Function() AdminClient(user.Name, Password).AddUserToRole(GreatUserRole, user.Id))
+        Assert.Equal({"NormalUser"}, AdminClient().GetUserRoles(user.Name).Select(Function(r) r.Role1))
     End Sub
 
     <Fact>
@@ -64,6 +75,7 @@ Public Class AdminServiceTests
     <Fact>
     Public Sub ResetPasswordMailsANewPassword()
         Dim user = NewUser(NormalUserRole)
+        Assert.False(AdminClient(user.Name, Password).ResetPassword(EmailOf(FirstUser), user.Name))
         Assert.True(AdminClient(user.Name, Password).ResetPassword(EmailOf(user.Name), user.Name))
         Dim mail = Directory.GetFiles("/tmp/raltevia-mail/new").Select(AddressOf File.ReadAllText).Single(Function(text) text.Contains(EmailOf(user.Name)))
         Assert.Contains("From: passwords@raltevia.localhost", mail)
@@ -94,6 +106,11 @@ Public Class AdminServiceTests
         Assert.True(AdminClient().DeleteUserByUserID(user.Id))
         Assert.DoesNotContain(AdminClient().GetAllActiveUsers(), Function(u) u.UserID = user.Id)
         AssertSignInRefused(Function() AdminClient(user.Name, Password).Confirmlogin())
+        ' The name can be taken again, by a user who gets neither the old roles nor the old details.
+        Dim id = AdminClient().AddNewUser(user.Name, Password, "Grace", "Hopper", EmailOf(user.Name), "F")
+        Assert.ThrowsAny(Of FaultException)(Function() AdminClient(user.Name, Password).Confirmlogin())
+        AdminClient().AddUserToRole(NormalUserRole, id)
+        Assert.Equal("Grace", AdminClient(user.Name, Password).ConfirmloginReturnUserDetails().FirstName)
     End Sub
 
     <Fact>
@@ -112,6 +129,7 @@ Public Class AdminServiceTests
         Assert.ThrowsAny(Of FaultException)(Function() AdminClient(user.Name, Password).GetAllActiveUsers())
         Assert.ThrowsAny(Of FaultException)(Function() AdminClient(user.Name, Password).AddNewRole(role))
         Assert.ThrowsAny(Of FaultException)(Function() AdminClient(NewUser().Name, Password).Confirmlogin())
+        Assert.False(New CustomPrincipal(Nothing).IsInRole(RoleEnum.NormalUser))
         Using entities As New FenvaRelGraphEntities
             Assert.False(entities.Role.Any(Function(r) r.RoleString = role))
         End Using

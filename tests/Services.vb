@@ -26,6 +26,7 @@ Public Module Services
     Public Const FirstUser As String = "firstadmin"
     Public Const FirstPassword As String = "FirstAdmin2026"
     Public Const Password As String = "Pass-1234"
+    Public Const GreatUserRole As String = "role-greatuser"
     Public Const AdminRole As String = "role-admin"
     Public Const SuperRole As String = "role-super"
     Public Const NormalUserRole As String = "role-normaluser"
