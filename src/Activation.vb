@@ -9,7 +9,7 @@ Partial Public Class Activation : Inherits FenvaRelBaseRespository : Implements 
         Dim userdetails = ServiceSecurityContext.Current.PrimaryIdentity
         Dim userrole = mrp.GetUserRoles(userdetails.Name)
         If userrole.Contains("Super") Then
-            Dim deletedSerial = (From msms In MainFenvaRel.Serial Where msms.Id = serialid And msms.Active = True Select msms).FirstOrDefault
+            Dim deletedSerial = (From sr In MainFenvaRel.Serial Where sr.Id = serialid And sr.Active = True Select sr).FirstOrDefault
             If deletedSerial IsNot Nothing Then
                 deletedSerial.Active = False
                 MainFenvaRel.SaveChanges()
@@ -26,9 +26,9 @@ Partial Public Class Activation : Inherits FenvaRelBaseRespository : Implements 
         Dim userdetails = ServiceSecurityContext.Current.PrimaryIdentity
         Dim userrole = mrp.GetUserRoles(userdetails.Name)
         If userrole.Contains("Super") Then
-            Dim deletedSerial = (From gt In MainFenvaRel.UsedGraph Where gt.Id = graphid And gt.Active = True Select gt).FirstOrDefault
-            If deletedSerial IsNot Nothing Then
-                deletedSerial.Active = False
+            Dim deletedActivation = (From gt In MainFenvaRel.UsedGraph Where gt.Id = graphid And gt.Active = True Select gt).FirstOrDefault
+            If deletedActivation IsNot Nothing Then
+                deletedActivation.Active = False
                 MainFenvaRel.SaveChanges()
                 Return True
             Else
@@ -43,13 +43,13 @@ Partial Public Class Activation : Inherits FenvaRelBaseRespository : Implements 
         Dim userdetails = ServiceSecurityContext.Current.PrimaryIdentity
         Dim userrole = mrp.GetUserRoles(userdetails.Name)
         If userrole.Contains("Super") Then
-            Dim deletedSerial = (From gt In MainFenvaRel.UsedGraph Where gt.Id = graphid And gt.Active = True Select gt).FirstOrDefault
-            If deletedSerial IsNot Nothing Then
-                deletedSerial.SecActivatorGraph = ""
-                deletedSerial.SecPhoneNumber = ""
-                deletedSerial.SecSuppliedBuddyNumber = ""
-                deletedSerial.SecComputerName = ""
-                deletedSerial.SecExaminationName = ""
+            Dim deletedActivation = (From gt In MainFenvaRel.UsedGraph Where gt.Id = graphid And gt.Active = True Select gt).FirstOrDefault
+            If deletedActivation IsNot Nothing Then
+                deletedActivation.SecActivatorGraph = ""
+                deletedActivation.SecPhoneNumber = ""
+                deletedActivation.SecSuppliedBuddyNumber = ""
+                deletedActivation.SecComputerName = ""
+                deletedActivation.SecExaminationName = ""
                 MainFenvaRel.SaveChanges()
                 Return True
             Else
@@ -80,8 +80,7 @@ Partial Public Class Activation : Inherits FenvaRelBaseRespository : Implements 
         End If
     End Function
     Public Function GetSeriaById(serialid As String) As Serial
-        Dim serialToreturn = (From snsnns In MainFenvaRel.Serial Where snsnns.Active = True And snsnns.Id = serialid Select snsnns).FirstOrDefault
-        Return serialToreturn
+        Return (From sr In MainFenvaRel.Serial Where sr.Active = True And sr.Id = serialid Select sr).FirstOrDefault
     End Function
     <PrincipalPermission(SecurityAction.Demand, Role:="Admin")>
     Public Function GetSerialUsageDetails(serialnumber As String) As SerialUsage Implements IActivation.GetSerialUsageDetails
@@ -129,8 +128,8 @@ Partial Public Class Activation : Inherits FenvaRelBaseRespository : Implements 
         Dim userrole = mrp.GetUserRoles(userdetails.Name)
 
         If userrole.Contains("Super") Then
-            Dim newUserStuff = New Serial With {.Active = True, .Addedbyusername = userdetails.Name, .Batch = batch, .DateAdded = Now, .SerialText = Helper.EncryptSerial(serial), .Id = Guid.NewGuid.ToString, .LicenseType = licenseType}
-            MainFenvaRel.Serial.Add(newUserStuff)
+            Dim newSerial = New Serial With {.Active = True, .Addedbyusername = userdetails.Name, .Batch = batch, .DateAdded = Now, .SerialText = Helper.EncryptSerial(serial), .Id = Guid.NewGuid.ToString, .LicenseType = licenseType}
+            MainFenvaRel.Serial.Add(newSerial)
             MainFenvaRel.SaveChanges()
             Return True
         Else
@@ -139,24 +138,24 @@ Partial Public Class Activation : Inherits FenvaRelBaseRespository : Implements 
     End Function
     <PrincipalPermission(SecurityAction.Demand, Role:="Super")>
     Public Function GetListofLoadedSerial() As List(Of SerialData) Implements IActivation.GetListofLoadedSerial
-        Dim listofPhysicianLoaded As List(Of SerialData)
+        Dim listofSerials As List(Of SerialData)
         Dim userdetails = ServiceSecurityContext.Current.PrimaryIdentity
         Dim userrole = mrp.GetUserRoles(userdetails.Name)
 
         If userrole.Contains("Super") = True Then
-            Dim LoadedSerial = (From nshshs In MainFenvaRel.Serial Where nshshs.Active = True Select nshshs).ToList
+            Dim LoadedSerial = (From sr In MainFenvaRel.Serial Where sr.Active = True Select sr).ToList
             If LoadedSerial IsNot Nothing Then
-                listofPhysicianLoaded = New List(Of SerialData)
-                For Each physician In LoadedSerial
-                    Dim newphysiciaan = New SerialData
-                    newphysiciaan.BatchNumber = physician.Batch
-                    newphysiciaan.DateLoaded = physician.DateAdded
-                    newphysiciaan.id = physician.Id
-                    newphysiciaan.LicenseType = physician.LicenseType
-                    newphysiciaan.Serial = Helper.DecryptSerial(physician.SerialText)
-                    listofPhysicianLoaded.Add(newphysiciaan)
+                listofSerials = New List(Of SerialData)
+                For Each loaded In LoadedSerial
+                    Dim newserial = New SerialData
+                    newserial.BatchNumber = loaded.Batch
+                    newserial.DateLoaded = loaded.DateAdded
+                    newserial.id = loaded.Id
+                    newserial.LicenseType = loaded.LicenseType
+                    newserial.Serial = Helper.DecryptSerial(loaded.SerialText)
+                    listofSerials.Add(newserial)
                 Next
-                Return listofPhysicianLoaded
+                Return listofSerials
             Else
                 Return Nothing
             End If
@@ -165,10 +164,10 @@ Partial Public Class Activation : Inherits FenvaRelBaseRespository : Implements 
         End If
     End Function
     Public Function GetListofUsedSerial() As List(Of SerialUsage) Implements IActivation.GetListofUsedSerial
-        Dim listofPhysicianLoaded As List(Of SerialUsage)
+        Dim listofSerials As List(Of SerialUsage)
         Dim LoadedSerialuse = (From ssn In MainFenvaRel.UsedGraph Select ssn).ToList
         If LoadedSerialuse IsNot Nothing Then
-            listofPhysicianLoaded = New List(Of SerialUsage)
+            listofSerials = New List(Of SerialUsage)
             For Each SerialUsed In LoadedSerialuse
                 Dim serialUsageDetail As SerialUsage = New SerialUsage()
                 serialUsageDetail.ActivationType = GetSeriaById(SerialUsed.Serial.Id).LicenseType
@@ -195,33 +194,33 @@ Partial Public Class Activation : Inherits FenvaRelBaseRespository : Implements 
                 serialUsageDetail.SecUserPhoneNumber = SerialUsed.SecPhoneNumber
                 serialUsageDetail.Serial = Helper.DecryptSerial(GetSeriaById(SerialUsed.Serial.Id).SerialText)
                 serialUsageDetail.Serialid = SerialUsed.Id
-                listofPhysicianLoaded.Add(serialUsageDetail)
+                listofSerials.Add(serialUsageDetail)
             Next
-            Return listofPhysicianLoaded
+            Return listofSerials
         Else
             Return New List(Of SerialUsage)
         End If
     End Function
     <PrincipalPermission(SecurityAction.Demand, Role:="Super")>
     Public Function GetLoadedSerialByBatch(BatchNo As String) As List(Of SerialData) Implements IActivation.GetLoadedSerialByBatch
-        Dim listofPhysicianLoaded As List(Of SerialData)
+        Dim listofSerials As List(Of SerialData)
         Dim userdetails = ServiceSecurityContext.Current.PrimaryIdentity
         Dim userrole = mrp.GetUserRoles(userdetails.Name)
 
         If userrole.Contains("Super") = True Then
-            Dim LoadedSerial = (From nshshs In MainFenvaRel.Serial Where nshshs.Active = True And nshshs.Batch = BatchNo Select nshshs).ToList
+            Dim LoadedSerial = (From sr In MainFenvaRel.Serial Where sr.Active = True And sr.Batch = BatchNo Select sr).ToList
             If LoadedSerial IsNot Nothing Then
-                listofPhysicianLoaded = New List(Of SerialData)
-                For Each physician In LoadedSerial
-                    Dim newphysiciaan = New SerialData
-                    newphysiciaan.BatchNumber = physician.Batch
-                    newphysiciaan.DateLoaded = physician.DateAdded
-                    newphysiciaan.id = physician.Id
-                    newphysiciaan.LicenseType = physician.LicenseType
-                    newphysiciaan.Serial = physician.SerialText
-                    listofPhysicianLoaded.Add(newphysiciaan)
+                listofSerials = New List(Of SerialData)
+                For Each loaded In LoadedSerial
+                    Dim newserial = New SerialData
+                    newserial.BatchNumber = loaded.Batch
+                    newserial.DateLoaded = loaded.DateAdded
+                    newserial.id = loaded.Id
+                    newserial.LicenseType = loaded.LicenseType
+                    newserial.Serial = loaded.SerialText
+                    listofSerials.Add(newserial)
                 Next
-                Return listofPhysicianLoaded
+                Return listofSerials
             Else
                 Return Nothing
             End If
@@ -230,32 +229,29 @@ Partial Public Class Activation : Inherits FenvaRelBaseRespository : Implements 
         End If
     End Function
     Private Function GetSerialBySerialNumber(serialno As String) As Serial
-        Dim stt = (From nnn In MainFenvaRel.Serial Where nnn.Active = True And nnn.SerialText = serialno Select nnn).FirstOrDefault
-        Return stt
+        Return (From sr In MainFenvaRel.Serial Where sr.Active = True And sr.SerialText = serialno Select sr).FirstOrDefault
     End Function
     Public Function GetHash(s As String) As String
         Dim ResultProvider As MD5 = New MD5CryptoServiceProvider
         Dim TextToHash As Byte() = (New System.Text.ASCIIEncoding).GetBytes(s)
-        Dim a = GetHexString(ResultProvider.ComputeHash(TextToHash))
-        Return a
+        Return GetHexString(ResultProvider.ComputeHash(TextToHash))
     End Function
     Private Shared Function GetHexString(bt() As Byte) As String
         Dim s As String = String.Empty
 
         For i As Integer = 0 To bt.Length - 1
-            Dim b As Byte = bt(i)
-            Dim n As Integer = CInt(b)
+            Dim n As Integer = bt(i)
             Dim n1 As Integer = n And 15
             Dim n2 As Integer = n >> 4 And 15
 
             If n2 > 9 Then
-                s += (ChrW((n2 - 10 + AscW("A"c))).ToString())
+                s += ChrW(n2 - 10 + AscW("A"c))
             Else
                 s += n2.ToString()
             End If
 
             If n1 > 9 Then
-                s += (ChrW((n1 - 10 + AscW("A"c))).ToString())
+                s += ChrW(n1 - 10 + AscW("A"c))
             Else
                 s += n1.ToString()
             End If
@@ -265,7 +261,7 @@ Partial Public Class Activation : Inherits FenvaRelBaseRespository : Implements 
             End If
         Next
 
-        Return s.ToString()
+        Return s
     End Function
     Private Sub WriteUnsucessfulActivations(SuppliedSerials As String, IsRemote As Boolean, IPAddress As String, computername As String, graph As String)
         Dim newfailure As New FailedGraph
