@@ -61,7 +61,7 @@ Public Class AdminService
         End If
     End Function
     Private Function CheckUserNameIsExist(ByVal username As String) As Boolean
-        Dim exist = (From bb In MainFenvaRel.User Where bb.Username = username And bb.Active = True).FirstOrDefault
+        Dim exist = (From u In MainFenvaRel.User Where u.Username = username And u.Active = True).FirstOrDefault
         If exist Is Nothing = False Then
             Return True
         Else
@@ -78,14 +78,13 @@ Public Class AdminService
         Return userRole.Id
     End Function
     Private Function GetRoleByName(ByVal Role As String) As Role
-        Dim exist = (From bg In MainFenvaRel.Role Where bg.RoleString = Role).FirstOrDefault
-        Return exist
+        Return (From r In MainFenvaRel.Role Where r.RoleString = Role).FirstOrDefault
     End Function
     <PrincipalPermission(SecurityAction.Demand, Role:="NormalUser")>
     Public Function ChangePassword(ByVal UserID As String, ByVal NewPassword As String) As Integer Implements IAdminService.ChangePassword
         Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
         If mrp.GetUserRoles(principal.Name).Contains("NormalUser") = True Then
-            Dim user = (From byb In MainFenvaRel.User Where byb.Active = True And byb.Id = UserID).FirstOrDefault
+            Dim user = (From u In MainFenvaRel.User Where u.Active = True And u.Id = UserID).FirstOrDefault
             If mrp.GetUserDetails(principal.Name).Id = UserID Then
                 user.password = PasswordHash.CreateHash(NewPassword)
                 MainFenvaRel.SaveChanges()
@@ -98,7 +97,7 @@ Public Class AdminService
     Public Function DeleteUserByUserID(ByVal UserID As String) As Boolean Implements IAdminService.DeleteUserByUserID
         Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
         If mrp.GetUserRoles(principal.Name).Contains("Super") = True Then
-            Dim user = (From nns In MainFenvaRel.User Where nns.Active = True And nns.Id = UserID).FirstOrDefault
+            Dim user = (From u In MainFenvaRel.User Where u.Active = True And u.Id = UserID).FirstOrDefault
             If user Is Nothing Then Return False
             user.Active = False
             MainFenvaRel.SaveChanges()
@@ -110,7 +109,7 @@ Public Class AdminService
     Public Function GetAllActiveUsers() As List(Of UserData) Implements IAdminService.GetAllActiveUsers
         Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
         If mrp.GetUserRoles(principal.Name).Contains("GreatUser") = True Then
-            Dim alluser = (From vd In MainFenvaRel.User Where vd.Active = True).ToList
+            Dim alluser = (From u In MainFenvaRel.User Where u.Active = True).ToList
             If alluser Is Nothing = False Then
                 Dim usr As New List(Of UserData)
                 Dim udata As UserData
@@ -134,7 +133,7 @@ Public Class AdminService
     Public Function GetUserByID(ByVal UserID As String) As UserData Implements IAdminService.GetUserByID
         Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
         If mrp.GetUserRoles(principal.Name).Contains("Super") = True Then
-            Dim user = (From uuu In MainFenvaRel.User Where uuu.Active = True And uuu.Id = UserID).FirstOrDefault
+            Dim user = (From u In MainFenvaRel.User Where u.Active = True And u.Id = UserID).FirstOrDefault
             If user Is Nothing = False Then
                 Dim udata As New UserData
                 udata.Active = user.Active
@@ -153,7 +152,7 @@ Public Class AdminService
     Public Function ResetPassword(ByVal emailaddress As String, ByVal username As String) As Boolean Implements IAdminService.ResetPassword
         Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
         If mrp.GetUserRoles(principal.Name).Contains("NormalUser") = True Then
-            Dim user = (From yyd In MainFenvaRel.User Where yyd.Username = username And yyd.Active = True And yyd.emailaddress = emailaddress).FirstOrDefault
+            Dim user = (From u In MainFenvaRel.User Where u.Username = username And u.Active = True And u.emailaddress = emailaddress).FirstOrDefault
             If user Is Nothing Then Return False
             Dim password As String
             password = Helper.GeneratePassword
@@ -168,21 +167,21 @@ Public Class AdminService
     Public Function ViewAllUsersByRoleID(ByVal RoleID As String) As List(Of UserData) Implements IAdminService.ViewAllUsersByRoleID
         Dim principal As IIdentity = ServiceSecurityContext.Current.PrimaryIdentity
         If mrp.GetUserRoles(principal.Name).Contains("Super") = True Then
-            Dim users = (From vd In MainFenvaRel.UserRole Where vd.Role.Id = RoleID).Select(Function(vd As UserRole) vd.User).ToList
+            Dim users = (From ur In MainFenvaRel.UserRole Where ur.Role.Id = RoleID).Select(Function(ur As UserRole) ur.User).ToList
             If users Is Nothing = False Then
-                Dim udatatype As New List(Of UserData)
+                Dim userDataList As New List(Of UserData)
                 Dim udata As UserData
-                For Each user1 In users
+                For Each user In users
                     udata = New UserData
-                    udata.Active = user1.Active
-                    udata.AddedByUser = user1.addedby
-                    udata.DateAdded = user1.dateadded
-                    udata.EmailAddress = user1.emailaddress
-                    udata.UserID = user1.Id
-                    udata.UserName = user1.Username
-                    udatatype.Add(udata)
+                    udata.Active = user.Active
+                    udata.AddedByUser = user.addedby
+                    udata.DateAdded = user.dateadded
+                    udata.EmailAddress = user.emailaddress
+                    udata.UserID = user.Id
+                    udata.UserName = user.Username
+                    userDataList.Add(udata)
                 Next
-                Return udatatype
+                Return userDataList
             End If
         End If
         Return Nothing
@@ -210,16 +209,16 @@ Public Class AdminService
     Public Function GetUserRoles(ByVal Username As String) As List(Of RoleData) Implements IAdminService.GetUserRoles
         Dim user = mrp.GetUserDetails(Username)
         If user Is Nothing Then Return Nothing
-        Dim roluzer = (From nnn In MainFenvaRel.UserRole Where nnn.User.Id = user.Id).Select(Function(nnn) nnn.Role).ToList
-        If roluzer Is Nothing = False Then
+        Dim roles = (From ur In MainFenvaRel.UserRole Where ur.User.Id = user.Id).Select(Function(ur) ur.Role).ToList
+        If roles Is Nothing = False Then
             Dim udata As New List(Of RoleData)
             Dim data As RoleData
-            For Each rolez In roluzer
+            For Each role In roles
                 data = New RoleData
-                data.Active = rolez.Active
-                data.AddedByUser = rolez.Addedby
-                data.Role1 = rolez.RoleString
-                data.RoleID = rolez.Id
+                data.Active = role.Active
+                data.AddedByUser = role.Addedby
+                data.Role1 = role.RoleString
+                data.RoleID = role.Id
                 udata.Add(data)
             Next
             Return udata

@@ -18,7 +18,7 @@ Public Class AuthorizationPolicy : Implements IAuthorizationPolicy
     ''' Keeps the last IsAuthenticated value seen by this instance. It is read only in an exception
     ''' message.
     ''' </summary>
-    Dim bbl As Boolean
+    Dim lastIsAuthenticated As Boolean
 
     ''' <summary>
     ''' Returning True tells WCF this policy has finished, so it is not evaluated again for the
@@ -28,7 +28,7 @@ Public Class AuthorizationPolicy : Implements IAuthorizationPolicy
         Dim identity As System.Security.Principal.IIdentity = GetIdentity(evaluationContext)
 
         If identity IsNot Nothing Then
-            bbl = identity.IsAuthenticated
+            lastIsAuthenticated = identity.IsAuthenticated
         End If
 
         ' Runs even when identity is Nothing, so a principal is always set.
@@ -44,19 +44,15 @@ Public Class AuthorizationPolicy : Implements IAuthorizationPolicy
     ''' </summary>
     Private Function GetIdentity(evaluationcontext As EvaluationContext) As System.Security.Principal.IIdentity
         Dim identity As System.Security.Principal.IIdentity
-        '1
         Try
             Dim obj As Object
             If Not evaluationcontext.Properties.TryGetValue("Identities", obj) Then
-                Throw New Exception("No Identity Found 1 " & bbl.ToString)
+                Throw New Exception("No Identity Found 1 " & lastIsAuthenticated.ToString)
             End If
-            '2
             Dim identities As IList(Of System.Security.Principal.IIdentity) = CType(obj, IList(Of System.Security.Principal.IIdentity))
-            '3
             If identities Is Nothing Or identities.Count <= 0 Then
                 Throw New Exception("No Identity Found 2")
             End If
-            '4
             identity = identities(0)
         Catch ex As Exception
 

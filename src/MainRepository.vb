@@ -1,6 +1,5 @@
 Imports System.Security.Cryptography
 Imports System.Text.ASCIIEncoding
-Imports System.Core
 
 ''' <summary>
 ''' Data queries for sign-in. Each instance reads through its own lazily created context from the
@@ -14,9 +13,9 @@ Public Class MainRepository
     ''' </summary>
     Public Function AuthenticateUser(ByVal UserName As String, ByVal Password As String) As Boolean
         ' If several active rows share the user name, only the first one returned is checked.
-        Dim result = (From byw As User In MainFenvaRel.User
-                      Where byw.Username = UserName And byw.Active = True
-                      Select byw).FirstOrDefault
+        Dim result = (From u As User In MainFenvaRel.User
+                      Where u.Username = UserName And u.Active = True
+                      Select u).FirstOrDefault
 
         If result IsNot Nothing Then
             If PasswordHash.ValidatePassword(Password, result.password) Then
@@ -32,9 +31,9 @@ Public Class MainRepository
     ''' Returns Nothing when the role is missing or inactive.
     ''' </summary>
     Public Function GetRolesById(ByVal Roleid As String) As Role
-        Dim result = (From vg As Role In MainFenvaRel.Role
-                      Where (vg.Active = True) And (vg.Id = Roleid)
-                      Select vg).FirstOrDefault
+        Dim result = (From r As Role In MainFenvaRel.Role
+                      Where (r.Active = True) And (r.Id = Roleid)
+                      Select r).FirstOrDefault
 
         Return result
     End Function
@@ -44,15 +43,15 @@ Public Class MainRepository
     ''' </summary>
     Public Function GetUserRoles(ByVal UserName As String) As List(Of String)
         ' ToList never gives Nothing, so a user with no role links gets an empty list.
-        Dim result = (From vd As UserRole In MainFenvaRel.UserRole
-                      Where vd.User.Username = UserName And vd.User.Active = True
-                      Select vd).ToList
+        Dim result = (From ur As UserRole In MainFenvaRel.UserRole
+                      Where ur.User.Username = UserName And ur.User.Active = True
+                      Select ur).ToList
 
         Dim roleslist As New List(Of String)
 
         If result IsNot Nothing Then
-            For Each role In result
-                Dim rs = GetRolesById(role.Roleid)
+            For Each userRole In result
+                Dim rs = GetRolesById(userRole.Roleid)
                 If rs Is Nothing Then Continue For
                 If rs.RoleString = RoleEnum.Admin Then
                     roleslist.Add(RoleEnum.Admin)
@@ -73,9 +72,9 @@ Public Class MainRepository
     ''' Same filter as AuthenticateUser. Returns Nothing for an unknown or inactive user.
     ''' </summary>
     Public Function GetUserDetails(ByVal Username As String) As User
-        Dim rt = (From byw As User In MainFenvaRel.User
-                    Where byw.Username = Username And byw.Active = True
-                    Select byw).FirstOrDefault
+        Dim rt = (From u As User In MainFenvaRel.User
+                    Where u.Username = Username And u.Active = True
+                    Select u).FirstOrDefault
 
         If rt IsNot Nothing Then
             Return rt
@@ -87,18 +86,18 @@ Public Class MainRepository
     ''' Same filter as GetUserDetails. Returns Nothing for an unknown or inactive user.
     ''' </summary>
     Public Function GetFullUserDetails(ByVal username As String) As UserDetailsData
-        Dim dy = (From byw In MainFenvaRel.UserDetail
-                Where byw.User.Username = username And byw.User.Active = True
-                Select byw).FirstOrDefault
+        Dim detail = (From ud In MainFenvaRel.UserDetail
+                      Where ud.User.Username = username And ud.User.Active = True
+                      Select ud).FirstOrDefault
 
-        If dy IsNot Nothing Then
+        If detail IsNot Nothing Then
             Dim rdata As New UserDetailsData
             With rdata
-                .FirstName = dy.Firstname
-                .LastLoginAttemptDevice = dy.LastDevicesignup
-                .LastLoginAttemptedDate = If(dy.LastloginDate, Date.MinValue)
-                .LastName = dy.Lastname
-                .Sex = dy.Sex
+                .FirstName = detail.Firstname
+                .LastLoginAttemptDevice = detail.LastDevicesignup
+                .LastLoginAttemptedDate = If(detail.LastloginDate, Date.MinValue)
+                .LastName = detail.Lastname
+                .Sex = detail.Sex
                 ' Taken from the argument, not read back from the database.
                 .UserName = username
             End With

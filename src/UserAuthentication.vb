@@ -11,9 +11,9 @@ Public Class UserAuthentication : Inherits UserNamePasswordValidator
         If userName = "" OrElse password = "" OrElse Not mrepo.AuthenticateUser(userName, password) Then
             ' The same fault is used for every failure, so the reply does not reveal which check
             ' failed.
-            Dim faultter As New LoginFault
-            faultter.ScMessage = "Invalid Username or password"
-            Throw New FaultException(Of LoginFault)(faultter)
+            Dim fault As New LoginFault
+            fault.ScMessage = "Invalid Username or password"
+            Throw New FaultException(Of LoginFault)(fault)
         End If
 
     End Sub
