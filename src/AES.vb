@@ -14,14 +14,13 @@ Public Class AES
     Public Shared Function Stringtobytearray(ByVal hex As String) As Byte()
         Dim i As Integer = hex.Length
         Dim NumberChars As Integer = CInt(i / 2)
-        Dim NumberChars1 As Byte()
-        NumberChars1 = New Byte(NumberChars - 1) {}
+        Dim bytes As Byte() = New Byte(NumberChars - 1) {}
         Dim loop1 As Integer
         ' Each byte takes two hex digits, e.g. "0AFF" gives {&H0A, &HFF}.
         For loop1 = 0 To i - 1 Step 2
-            NumberChars1(CInt((loop1 / 2))) = CByte(Convert.ToByte(hex.Substring(loop1, 2), 16))
+            bytes(loop1 \ 2) = Convert.ToByte(hex.Substring(loop1, 2), 16)
         Next loop1
-        Return NumberChars1
+        Return bytes
     End Function
     Public Shared Function byteaaraytostring(ByVal bytes As Byte()) As String
         ' "0A-FF" becomes "0AFF".
