@@ -8,6 +8,6 @@ Public Class RoleEnum
     ''' <summary>
     ''' The value is "Super", not "SuperUser".
     ''' </summary>
-    Public Const [SuperUser] As String = "Super"
+    Public Const SuperUser As String = "Super"
     Public Const NormalUser As String = "NormalUser"
 End Class

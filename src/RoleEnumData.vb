@@ -25,9 +25,9 @@ Public Class RoleEnumData
     ''' <summary>
     ''' On the wire this member is named Super.
     ''' </summary>
-    <DataMember()> Public Property [Super]() As String
+    <DataMember()> Public Property Super() As String
         Get
-            Return RoleEnum.[SuperUser]
+            Return RoleEnum.SuperUser
         End Get
         Set(ByVal value As String)
 
